@@ -64,7 +64,7 @@ Public Class Setup
                 My.Computer.FileSystem.CopyFile(File, $"{GameInfo.InGameDirectory}\{FileIfno.Name}", True)
             Next
 
-            For Each Dir In DirectoryDirectory
+            For Each Dir As String In DirectoryDirectory
                 ItemNumber += 1
                 Dim DirectoryInfo As New DirectoryInfo(Dir)
                 InstallProgressPost(New ProgressInfo With {
