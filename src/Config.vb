@@ -202,7 +202,7 @@ Public Class Config
     Private Sub Analize()
         Try
             'Отправляем запрос
-            Dim Config As XDocument = Network.GetServerFileConfig("https://files.example/config.xml")
+            Dim Config As XDocument = Network.GetServerFileConfig(If(Environment.GetEnvironmentVariable("WUPPORUS_CONFIG_URL"), "https://files.example/config.xml"))
             ' With no config the whole process ends here, and ConfigLoadError is not raised.
             If IsNothing(Config) Then
                 MsgBox("Ошибка получения данных!", MsgBoxStyle.Critical, "Ошибка")
