@@ -104,6 +104,9 @@ Public Class Engine
         End If
     End Sub
     Private Sub DownloadProgress(ByVal ValueSize As String, ByVal ValueProcent As Integer) Handles N.DownloadProgress
+        ' WebClient posts progress and completion through the thread pool, so a late progress
+        ' can arrive after the last download has completed; it is dropped.
+        If DownloadIndex > ListDownload.Count Then Exit Sub
         RaiseEvent SetupInfo("Скачивание:", "(" & DownloadIndex & " / " & ListDownload.Count & ") " & ListDownload(DownloadIndex - 1).Name, ValueProcent & " % (" & ValueSize & ")")
 
         ' Overall percent spreads the files evenly: with 2 files and the second at 50 %, (100*1 +
