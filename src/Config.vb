@@ -322,10 +322,11 @@ Public Class Config
                         '----------------------
                         firstpos = InStr(text, """")
                         If firstpos <= 0 Then Exit Do
-                        text = Mid(text, 1, firstpos - 1)
+                        Dim library As String = Mid(text, 1, firstpos - 1)
+                        text = Mid(text, firstpos + 1)
                         '----------------------
-                        GamePathlist.Add(text & "\steamapps\common\Wuppo\")
-                        GamePathlist.Add(text & "\steamapps\common\Wuppo Demo\")
+                        GamePathlist.Add(library & "\steamapps\common\Wuppo\")
+                        GamePathlist.Add(library & "\steamapps\common\Wuppo Demo\")
                     Loop
                 End If
             End If

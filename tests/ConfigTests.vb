@@ -51,12 +51,12 @@ Public Class ConfigTests
     <Fact>
     Public Sub FindsGameInSteamLibrary()
         Using J As New Job
-            Dim Steam As String = Path.Combine(J.Game, "Steam"), Library As String = Path.Combine(J.Game, "Library")
+            Dim Steam As String = Path.Combine(J.Game, "Steam"), Library As String = Path.Combine(J.Game, "Library"), Other As String = Path.Combine(J.Game, "Other")
             Dim Game As String = Path.Combine(Library, "steamapps", "common", "Wuppo")
             Directory.CreateDirectory(Path.Combine(Game, "dialogue"))
             File.Copy(Path.Combine(J.Game, "Wuppo.exe"), Path.Combine(Game, "Wuppo.exe"))
             Directory.CreateDirectory(Path.Combine(Steam, "config"))
-            File.WriteAllText(Path.Combine(Steam, "config", "config.vdf"), $"""InstallConfigStore"" {{ ""BaseInstallFolder_1"" ""{Library}"" }}")
+            File.WriteAllText(Path.Combine(Steam, "config", "config.vdf"), $"""InstallConfigStore"" {{ ""BaseInstallFolder_1"" ""{Other}"" ""BaseInstallFolder_2"" ""{Library}"" }}")
             Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Wow6432Node\Valve\Steam", "InstallPath", Steam)
             Try
                 Assert.Equal(Library & "\steamapps\common\Wuppo\", New Config().GamePath)
