@@ -47,6 +47,8 @@ Public Class Network
     ''' </summary>
     ''' <param name="FileInfo">Входное: Структура FileInfo</param>
     Public Sub Download(ByVal FileInfo As FileInfo)
+        ' A cancel that found no download running is not carried over to this one.
+        FlagCancel = False
         ' Raised on the caller's thread before the worker starts, so it always comes before any
         ' progress event.
         RaiseEvent DownloadStart() 'Дергаем событие первое START
@@ -86,7 +88,7 @@ Public Class Network
     ''' <param name="e">Входная: Индекс события</param>
     Private Sub WC_DownloadProgressChanged(sender As Object, e As Net.DownloadProgressChangedEventArgs) Handles WC.DownloadProgressChanged
         Try
-            Dim ValueSize As String = GetFormatedBytesInText(0)
+            Dim ValueSize As String = GetFormatedBytesInText(e.BytesReceived)
             Dim Size As String = GetFormatedBytesInText(e.TotalBytesToReceive)
             Dim ValueProcent As Integer = 0
 
@@ -104,7 +106,7 @@ Public Class Network
 
             ' Procent holds the integer as text and is converted back when the event is raised.
             DownloadProgressChangedPost(New FileInfoProgress With {
-                                        .Size = ValueSize & " из " & Size,
+                                        .Size = ValueSize & If(e.TotalBytesToReceive > 0, " из " & Size, ""),
                                         .Procent = ValueProcent})
         Catch ex As Exception
             DownloadErrorPost(ex.Message)  'Дергаем событие ошибки

@@ -58,6 +58,14 @@ Public Class EngineTests
             J.WaitFor("SetupError Установка отменена")
 
             Assert.False(Directory.Exists(Path.Combine(Path.GetTempPath(), "WuppoTemp")))
+
+            ' Отмена, когда ничего не скачивается, не отменяет следующую установку
+            E.Cancel()
+            J.Files("/text_rus.zip") = Job.Zip("dialogue/ru.txt")
+            J.Slow = False
+            E.Download(False, True, False, False)
+            J.WaitFor("SetupComplite")
+            Assert.True(File.Exists(Path.Combine(J.Game, "dialogue", "ru.txt")))
         End Using
     End Sub
 End Class
