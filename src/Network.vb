@@ -94,14 +94,9 @@ Public Class Network
 
             ' A total of zero or less means the size is unknown, so the percent stays 0.
             If (e.TotalBytesToReceive > 0) Then
-                If (e.BytesReceived > 0) Then
-                    ValueSize = GetFormatedBytesInText(e.BytesReceived)
-                Else
-                    ValueSize = GetFormatedBytesInText(0)
-                End If
                 ' Rounded up so any progress shows at least 1%: 1 of 3 bytes gives 33.3, shown as
                 ' 34.
-                ValueProcent = CInt(Math.Ceiling(CDbl(100 * e.BytesReceived) / CDbl(e.TotalBytesToReceive)))
+                ValueProcent = CInt(Math.Ceiling(100 * e.BytesReceived / e.TotalBytesToReceive))
             End If
 
             ' Procent holds the integer as text and is converted back when the event is raised.
@@ -202,7 +197,7 @@ Public Class Network
         Try
             ' This setting is process-wide and applies to every later request, including the
             ' WebClient downloads.
-            ServicePointManager.SecurityProtocol = CType((SecurityProtocolType.Tls12 Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls), SecurityProtocolType)
+            ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12 Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls
             ' A separate WebClient from WC, used synchronously, so the caller blocks until the
             ' text is read.
             Return XDocument.Parse(New WebClient().DownloadString(New Uri(URL)))
@@ -220,7 +215,7 @@ Public Class Network
         ' Rounded to whole kilobytes with banker's rounding: 2560 bytes gives 2.5, which becomes
         ' "2 Кб". 5,000,000 bytes gives 4883 KB, then "4.77 Мб".
         Dim kilobytes As Long = CLng(Math.Round(bytes / 1024))
-        If kilobytes < 1024 Then Return Math.Round(CDec(kilobytes), 2) & " Кб"
+        If kilobytes < 1024 Then Return kilobytes & " Кб"
         Return Math.Round(kilobytes / 1024, 2) & " Мб"
     End Function
 
