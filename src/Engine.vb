@@ -11,7 +11,7 @@ Public Class Engine
     Dim WithEvents N As New Network
     Dim WithEvents A As New Archive
     Dim WithEvents S As New Setup
-    Dim C As New Config
+    Dim C As Config
 
     Private FlagTextRUS, FlagTextureRUS As Boolean
     Private FlagTextRUSNotInstall, FlagTextureRUSNotInstall As Boolean
