@@ -109,7 +109,7 @@ Public Class StartWindow
     ''' <summary>
     ''' The cancel button is shown only while the engine reports step 1. Every other step hides it.
     ''' </summary>
-    Private Sub SetupStart(Value As Integer) Handles E.SetupStep
+    Private Sub SetupStep(Value As Integer) Handles E.SetupStep
         If Value = 1 Then
             CCancelDownload.Visibility = Visibility.Visible
         Else
