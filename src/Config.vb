@@ -282,9 +282,9 @@ Public Class Config
             ' Steam library, then the extra libraries. The first match wins.
             GamePathlist.Add(My.Application.Info.DirectoryPath)
 
-            Dim dirFlile As String = My.Application.Info.DirectoryPath & "\directory.txt"
-            If File.Exists(dirFlile) Then
-                For Each item As String In File.ReadAllLines(dirFlile, Encoding.UTF8)
+            Dim dirFile As String = My.Application.Info.DirectoryPath & "\directory.txt"
+            If File.Exists(dirFile) Then
+                For Each item As String In File.ReadAllLines(dirFile, Encoding.UTF8)
                     If Directory.Exists(item) Then GamePathlist.Add(item)
                 Next
             End If

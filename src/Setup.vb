@@ -54,14 +54,14 @@ Public Class Setup
             Dim ItemNumber As Integer = 0
             For Each File In FilesDirectory
                 ItemNumber += 1
-                Dim FileIfno As New FileInfo(File)
+                Dim FileInfo As New FileInfo(File)
                 ' Posted before the copy, so 100% appears while the last item is still copying.
                 ' With 4 items the steps are 25, 50, 75 and 100.
                 InstallProgressPost(New ProgressInfo With {
-                                           .Name = FileIfno.Name,
+                                           .Name = FileInfo.Name,
                                            .ValueProcent = (ItemNumber * 100) / Count})
                 ' Overwrites existing game files of the same name.
-                My.Computer.FileSystem.CopyFile(File, $"{GameInfo.InGameDirectory}\{FileIfno.Name}", True)
+                My.Computer.FileSystem.CopyFile(File, $"{GameInfo.InGameDirectory}\{FileInfo.Name}", True)
             Next
 
             For Each Dir As String In DirectoryDirectory
