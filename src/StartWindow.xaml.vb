@@ -191,11 +191,11 @@ Public Class StartWindow
     End Function
 
     Private Sub VersionsCheck()
-        Dim SenderVersionInstall = C.GameVersionInstall
+        Dim GameVersionInstall = C.GameVersionInstall
         ' When no game version is recorded as installed, the mismatch flag and label keep their
         ' previous state.
-        If String.IsNullOrWhiteSpace(SenderVersionInstall) Then
-            SenderVersionInstall = "[нет]"
+        If String.IsNullOrWhiteSpace(GameVersionInstall) Then
+            GameVersionInstall = "[нет]"
         Else
             If String.Compare(C.GameVersion, C.GameVersionInstall) <> 0 Then
                 CGameNewVersion.Visibility = Visibility.Visible
@@ -206,14 +206,14 @@ Public Class StartWindow
             End If
         End If
 
-        CGameVersion.Text = "русификатор: " & C.GameVersion & ", установлено: " & SenderVersionInstall
+        CGameVersion.Text = "русификатор: " & C.GameVersion & ", установлено: " & GameVersionInstall
 
-        Dim SV_TEXT = C.TextRUSVersionInstall
-        If String.IsNullOrWhiteSpace(SV_TEXT) Then SV_TEXT = "[нет]"
-        Dim SV_TEXTURE = C.TextureRUSVersionInstall
-        If String.IsNullOrWhiteSpace(SV_TEXTURE) Then SV_TEXTURE = "[нет]"
+        Dim TextVersionInstall = C.TextRUSVersionInstall
+        If String.IsNullOrWhiteSpace(TextVersionInstall) Then TextVersionInstall = "[нет]"
+        Dim TextureVersionInstall = C.TextureRUSVersionInstall
+        If String.IsNullOrWhiteSpace(TextureVersionInstall) Then TextureVersionInstall = "[нет]"
 
-        CVersionsRUS.Text = "текст: " & SV_TEXT & ", текстуры: " & SV_TEXTURE
+        CVersionsRUS.Text = "текст: " & TextVersionInstall & ", текстуры: " & TextureVersionInstall
 
         If String.IsNullOrWhiteSpace(C.FullRUSURL) Then
             CParentDownloadInBrowser.Visibility = Visibility.Hidden
